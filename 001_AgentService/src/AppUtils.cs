@@ -1,0 +1,15 @@
+using System;
+
+namespace Agent_Service
+{
+    public class AppUtils
+    {
+        public static string GetAppVersion(Type type)
+        {
+            var version = type.Assembly.GetName().Version;
+            string versionString = "";
+
+            return string.Format("{0}.{1}.{2}{3}", version.Major, version.Minor, version.Build, versionString);
+        }
+    }
+}

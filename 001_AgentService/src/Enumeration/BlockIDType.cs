@@ -1,0 +1,8 @@
+namespace Agent_Service.Enumeration
+{
+    internal enum BlockIDType : byte
+    {
+        BlockID0 = 0x00,
+        BlockID1,
+    }
+}

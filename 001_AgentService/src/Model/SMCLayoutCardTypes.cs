@@ -1,0 +1,18 @@
+namespace Agent_Service.Model
+{
+    internal class SMCLayoutCardType37 : SMCLayoutCardType26
+	{		
+	    public SMCLayoutCardType37()
+	    {
+			
+	    }
+    }
+	
+	internal class SMCLayoutCardType38 : SMCLayoutCardType26
+	{		
+	    public SMCLayoutCardType38()
+	    {
+			
+	    }
+    }
+}
