@@ -14,11 +14,11 @@ build:
 
 test: build
 	xvfb-run -a mono $(XUNIT) 002_TORTEZARNDSmartCardCore/tests/$(NET48)/TORTEZARNDSmartCardCore.Tests.dll \
-		
+		001_AgentService/tests/$(NET48)/AgentService.Tests.dll
 
 run: build
 	rm -rf /tmp/agent-card && cp -r stubs/scapi/card /tmp/agent-card
-	mono stubs/licence-server/$(NET48)/LicenceServer.exe 18090 1.0.0 2026-12-15 - SECURITY 10 0 & \
-	mono stubs/ami-server/$(NET48)/AmiServer.exe 18091 & \
+	mono stubs/licence-server/$(NET48)/LicenceServer.exe 8090 1.0.0 2026-12-15T00:00:00Z LICENCE-SERVER-01 SECURITY 100 100 & licence=$$!; \
+	mono stubs/ami-server/$(NET48)/AmiServer.exe 8091 & ami=$$!; \
 	SCAPI_CARD_DIR=/tmp/agent-card $(if $(DISPLAY),,xvfb-run -a) mono 001_AgentService/src/$(NET48)/AgentService.exe $(ARGS); \
-	kill %1 %2
+	kill $$licence $$ami

@@ -323,14 +323,14 @@ namespace Agent_Service.Service
         private bool prepareLayout()
         {
             List<SMCLayout> layouts = new List<SMCLayout>();
-            if (!prepareLayout(AppletType.Applet_Basic, BlockIDType.Applet_Basic_Data, layouts)) // if get error stop and return
+            if (!prepareLayout(AppletType.Applet_MOI, BlockIDType.BlockID0, layouts)) // if get error stop and return
                 return false;
-            prepareLayout(AppletType.Applet_Basic, BlockIDType.Applet_ChangePerson_Data, layouts);
-            prepareLayout(AppletType.Applet_DateM, BlockIDType.Applet_DateM_Data, layouts);
-            prepareLayout(AppletType.Applet_ATM, BlockIDType.Applet_ATM_Data, layouts);
-            prepareLayout(AppletType.Applet_PhotoV, BlockIDType.Applet_PhotoV_Data, layouts);
-            prepareLayout(AppletType.Applet_MOI5, BlockIDType.Applet_MOI5_Data, layouts);
-            prepareLayout(AppletType.Applet_NHSO, BlockIDType.Applet_NHSO_Data, layouts);
+            prepareLayout(AppletType.Applet_MOI, BlockIDType.BlockID1, layouts);
+            prepareLayout(AppletType.Applet_MOI2, BlockIDType.BlockID0, layouts);
+            prepareLayout(AppletType.Applet_MOI3, BlockIDType.BlockID0, layouts);
+            prepareLayout(AppletType.Applet_MOI4, BlockIDType.BlockID0, layouts);
+            prepareLayout(AppletType.Applet_MOI5, BlockIDType.BlockID0, layouts);
+            prepareLayout(AppletType.Applet_NHSO, BlockIDType.BlockID0, layouts);
 
             layoutHelper = SMCLayoutHelper.getInstance(smcHelper.cardType);
             layoutHelper.setCardSpec(layouts);
@@ -348,7 +348,7 @@ namespace Agent_Service.Service
                 return false;
 
             /* !!! Special case !!! i don't know why but they are version 3 in our of data sample !!! */
-            if (applet == AppletType.Applet_MOI5 && blockID == BlockIDType.Applet_MOI5_Data && blockVersion == 3)
+            if (applet == AppletType.Applet_MOI5 && blockID == BlockIDType.BlockID0 && blockVersion == 3)
                 blockVersion = 1;
 
             layouts.Add(new SMCLayout(applet, blockID, blockVersion));
