@@ -4,6 +4,7 @@ using Nancy.Hosting.Self;
 using Nancy.TinyIoc;
 using System;
 using System.Configuration;
+using System.Globalization;
 using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
@@ -100,7 +101,7 @@ namespace Agent_Service
 
             lock (logLock)
                 File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Config.LogFileName),
-                    string.Format("{0:yyyy-MM-dd HH:mm:ss.fff} {1}{2}", DateTime.Now, message, Environment.NewLine));
+                    string.Format(CultureInfo.InvariantCulture, "{0:yyyy-MM-dd HH:mm:ss.fff} {1}{2}", DateTime.Now, message, Environment.NewLine));
         }
 
         private class Bootstrapper : DefaultNancyBootstrapper
