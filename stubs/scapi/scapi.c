@@ -463,8 +463,6 @@ short SetRequiredFP(int fp_opt, int share_data, int *status) {
 
 short MOC_Init(int *status) { return ok(status); }
 
-static unsigned long be32(const unsigned char *b) { return (unsigned long)b[0] << 24 | b[1] << 16 | b[2] << 8 | b[3]; }
-
 /* the image of the finger now on the scanner (NULL when there is none; *err set when its file is missing) */
 static unsigned char *finger_image(long *n, int *err) {
     char f[LINE], img[LINE], p[4096]; unsigned char *b;
@@ -473,19 +471,6 @@ static unsigned char *finger_image(long *n, int *err) {
     conf("finger_image", img);
     if (!*img || !(b = slurp(path(p, img), n))) { *err = 1; return NULL; }
     return b;
-}
-
-short MOC_GetImageInfo(int *width_pixel, int *height_pixel, int *res_dpi, int *image_size, int *status) {
-    long n = 0, i, len; int err; unsigned char *b = finger_image(&n, &err);
-    PUT(width_pixel, 0); PUT(height_pixel, 0); PUT(res_dpi, 0); PUT(image_size, (int)n);
-    if (err) return fail(status, ST_REFERENCE_DATA_NOT_FOUND);
-    if (b && n >= 24 && !memcmp(b, "\x89PNG", 4)) {                /* PNG: IHDR size, pHYs resolution */
-        PUT(width_pixel, (int)be32(b + 16)); PUT(height_pixel, (int)be32(b + 20));
-        for (i = 8; i + 8 <= n && (len = (long)be32(b + i)) <= n; i += 12 + len)
-            if (!memcmp(b + i + 4, "pHYs", 4) && i + 17 <= n && b[i + 16] == 1)
-                PUT(res_dpi, (int)((be32(b + i + 8) * 254 + 5000) / 10000));
-    }
-    free(b); return ok(status);
 }
 
 short MOC_ShowImageFile(char *fp_file, int *f_present, int *f_direction, int *status) {
