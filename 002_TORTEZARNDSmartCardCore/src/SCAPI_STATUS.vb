@@ -364,11 +364,6 @@ Public Module SCAPI_STATUS
         Return msg
     End Function
 
-    ''' <summary>
-    ''' Unlike the other two lookups, this one returns Nothing for PB_E_STORE_BIO_HEADER_FAILED and
-    ''' PB_E_STORE_REF_DATA_FAILED. Callers that display or concatenate the result have to allow for
-    ''' that.
-    ''' </summary>
     Public Function GetPBErrText(ByVal status As Integer) As String
         Select Case status
 
@@ -376,10 +371,10 @@ Public Module SCAPI_STATUS
                 Return "VALIDATE SCORE INSUFFICIENT"
 
             Case PB_E_STORE_BIO_HEADER_FAILED
-                Return Nothing
+                Return "STORE BIO HEADER FAILED"
 
             Case PB_E_STORE_REF_DATA_FAILED
-                Return Nothing
+                Return "STORE REFERENCE DATA FAILED"
 
             Case PB_E_FINALIZE_FAILED
                 ' This is the same text as the internal range below, so the message does not

@@ -17,14 +17,14 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub PBErrTextChecksTheInternalRangeAndHasNoTextForTwoCodes()
+    Public Sub PBErrTextChecksTheInternalRange()
         Assert.Equal("PRECISE BIO API INTERNAL ERROR", SCAPI_STATUS.GetPBErrText(1))
         Assert.Equal("PRECISE BIO API INTERNAL ERROR", SCAPI_STATUS.GetPBErrText(21))
         Assert.Equal("UNKNOWN ERROR", SCAPI_STATUS.GetPBErrText(0))
         Assert.Equal("UNKNOWN ERROR", SCAPI_STATUS.GetPBErrText(22))
         Assert.Equal("VALIDATE SCORE INSUFFICIENT", SCAPI_STATUS.GetPBErrText(SCAPI_STATUS.PB_VALIDATE_SCORE_INSUFFICIENT))
-        Assert.Null(SCAPI_STATUS.GetPBErrText(SCAPI_STATUS.PB_E_STORE_BIO_HEADER_FAILED))
-        Assert.Null(SCAPI_STATUS.GetPBErrText(SCAPI_STATUS.PB_E_STORE_REF_DATA_FAILED))
+        Assert.Equal("STORE BIO HEADER FAILED", SCAPI_STATUS.GetPBErrText(SCAPI_STATUS.PB_E_STORE_BIO_HEADER_FAILED))
+        Assert.Equal("STORE REFERENCE DATA FAILED", SCAPI_STATUS.GetPBErrText(SCAPI_STATUS.PB_E_STORE_REF_DATA_FAILED))
     End Sub
 
     <Fact>
