@@ -272,11 +272,11 @@ short GetCardInfo(char *card_sn, char *chip, char *os, char *pre_perso, char *pe
     return ok(status);
 }
 
-short GetInfoADM(char *version, int *state, int *authorize, char *laser_number, int *p4) {
-    NEED_CARD(p4);
+short GetInfoADM(char *version, int *state, int *authorize, char *laser_number, int *err_status) {
+    NEED_CARD(err_status);
     put_conf(version, "adm_version"); put_conf(laser_number, "laser_no");
     PUT(state, conf_int("admin_state", 0)); PUT(authorize, pin_authorize());   /* AUTHORIZE_FP 0, AUTHORIZE_PIN 1 */
-    return ok(p4);
+    return ok(err_status);
 }
 
 short GetInfoACM(char *version, int *auth_status, int *status) {
@@ -285,12 +285,12 @@ short GetInfoACM(char *version, int *auth_status, int *status) {
     return ok(status);
 }
 
-short GetInfoTemplate(char *version, int *state, char *share_data, int *p3) {
+short GetInfoTemplate(char *version, int *state, char *share_data, int *err_status) {
     char h[16];
-    NEED_CARD(p3);
+    NEED_CARD(err_status);
     put_conf(version, "template_version"); PUT(state, conf_int("admin_state", 0));
     snprintf(h, sizeof h, "%04X", S.share); put_text(share_data, h);
-    return ok(p3);
+    return ok(err_status);
 }
 
 short GetStatusBio(char *version, char *bio_version, int *state, int *fp1_tryremain, int *fp2_tryremain, int *status) {

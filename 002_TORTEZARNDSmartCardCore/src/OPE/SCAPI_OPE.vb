@@ -91,7 +91,7 @@ Namespace OPE
         ''' </summary>
         <DllImport("scapi_ope.dll", EntryPoint:="GetInfoADM", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
         Public Function GetInfoADM(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef version As String, ByRef status As Integer, _
-                ByRef authorize As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef laser_number As String, ByRef p4 As Integer) As Short
+                ByRef authorize As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef laser_number As String, ByRef err_status As Integer) As Short
         End Function
 
         <DllImport("scapi_ope.dll", EntryPoint:="GetInfoACM", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
@@ -101,7 +101,7 @@ Namespace OPE
 
         <DllImport("scapi_ope.dll", EntryPoint:="GetInfoTemplate", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
         Public Function GetInfoTemplate(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef version As String, _
-                    ByRef status As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef share_data As String, ByRef p3 As Integer) As Short
+                    ByRef status As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef share_data As String, ByRef err_status As Integer) As Short
         End Function
 
         <DllImport("scapi_ope.dll", EntryPoint:="ReadData", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
@@ -199,8 +199,7 @@ Namespace OPE
                                          ByRef laser_number As String, ByRef err_code As Integer) As Short
             Dim ret_val As Short
             Dim Status As Integer
-            ' The native fifth parameter is named p4, and what it receives is what this wrapper
-            ' reports as err_code.
+            ' The native fifth parameter, err_status, receives what this wrapper reports as err_code.
             ret_val = GetInfoADM(version, state, authorize, laser_number, Status)
             Select Case ret_val
                 Case SCAPI_STATUS.SCAPI_SUCCESS
@@ -232,7 +231,7 @@ Namespace OPE
                                              ByRef err_code As Integer) As Short
             Dim ret_val As Short
             Dim Status As Integer
-            ' Status is passed in the p3 slot and comes back as err_code.
+            ' Status is passed in the err_status slot and comes back as err_code.
             ret_val = GetInfoTemplate(version, state, share_data, Status)
             Select Case ret_val
                 Case SCAPI_STATUS.SCAPI_SUCCESS
