@@ -16,24 +16,24 @@ namespace Agent_Service.Service
                 new AboutBox().ShowDialog();
 
                 string appInfo = string.Format("{0} v{1}", Application.ProductName, AppUtils.GetAppVersion(typeof(FrmMain)));
-                var abc = new Dictionary<string, string>() { { "appInfo", appInfo } };
-                return Response.AsJson(abc);
+                var responseData = new Dictionary<string, string>() { { "appInfo", appInfo } };
+                return Response.AsJson(responseData);
             };
             
             Get["/version/"] = _ =>
             {
                 string appVersion = AppUtils.GetAppVersion(typeof(FrmMain));
 
-                var abc = new Dictionary<string, string>() { { "appVersion", appVersion } };
+                var responseData = new Dictionary<string, string>() { { "appVersion", appVersion } };
 
-                return Response.AsJson(abc, HttpStatusCode.OK);
+                return Response.AsJson(responseData, HttpStatusCode.OK);
             };
 
             Get["/info/"] = _ =>
             {
                 string appVersion = AppUtils.GetAppVersion(typeof(FrmMain));
 
-                var abc = new Dictionary<string, object>()
+                var responseData = new Dictionary<string, object>()
                 {
                     {
                         "app", new Dictionary<string, object>()
@@ -64,7 +64,7 @@ namespace Agent_Service.Service
                     {"clickOnceURL",getClickOnceURL()}
                 };
 
-                return Response.AsJson(abc, HttpStatusCode.OK);
+                return Response.AsJson(responseData, HttpStatusCode.OK);
             };
 
         
