@@ -7,9 +7,8 @@ namespace Agent_Service
         public static string GetAppVersion(Type type)
         {
             var version = type.Assembly.GetName().Version;
-            string versionString = "";
 
-            return string.Format("{0}.{1}.{2}{3}", version.Major, version.Minor, version.Build, versionString);
+            return string.Format("{0}.{1}.{2}", version.Major, version.Minor, version.Build);
         }
     }
 }

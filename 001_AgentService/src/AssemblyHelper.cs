@@ -9,12 +9,12 @@ internal sealed class AssemblyHelper
         // multiplier for use with 32-bit hashes.
         if (s != null)
         {
-            hash = (uint)2166136261;
+            hash = 2166136261;
             for (int i = 0; i < s.Length; i++)
             {
                 hash = (s[i] ^ hash) * 16777619;
             }
         }
-        return (uint)hash;
+        return hash;
     }
 }
